@@ -36,7 +36,7 @@ Module JZBrowserRun
             PopMessage("M3 - Can't find MortScript.exe under: " & sMortScriptInstDir)
             Return
         End If
-        ' An empty or missing package InstallDir launches nothing and shows no message.
+        ' An empty or missing package InstallDir launches nothing and shows J2.
         If Len(sJZSmartMortInstDir) > 0 Then
             Dim P As New Process
             Dim sUrl As String
@@ -62,6 +62,8 @@ Module JZBrowserRun
                     PopMessage("M5 - Can't find MortScript.exe under: " & sMortScriptInstDir)
                 End Try
             End If
+        Else
+            PopMessage("J2 - Can't find DORVORIX SmartMort location in the registry. Run ""DORVORIX SmartMort Settings.mscr"" from the DORVORIX folder.")
         End If
     End Sub
 

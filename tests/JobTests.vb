@@ -85,7 +85,7 @@ Public Class JobTests
         SetDirs(Stub, NoKey)
         AssertBox(Run(), "J1", False)
         SetDirs(Stub, "")
-        Assert.Empty(Run("http://a/"))
+        AssertBox(Run("http://a/"), "J2", False)
         Assert.Empty(Started(0))
     End Sub
 End Class
