@@ -36,12 +36,12 @@ Module JZBrowserRun
             PopMessage("M3 - Can't find MortScript.exe under: " & sMortScriptInstDir)
             Return
         End If
-        ' An empty or missing package InstallDir launches nothing and shows J2.
+        ' An empty or missing SmartMort InstallDir launches nothing and shows J2.
         If Len(sJZSmartMortInstDir) > 0 Then
             Dim P As New Process
             Dim sUrl As String
             If Not args Is Nothing And args.Length > 0 Then
-                ' Each URL gets its own host launch.
+                ' Each URL gets its own MortScript start.
                 For Each sUrl In args
                     P.StartInfo.FileName = sMortScriptInstDir & "\MortScript.exe"
                     ' Embedded quotes become %22 so a URL cannot close the quoted url= argument
@@ -68,8 +68,8 @@ Module JZBrowserRun
     End Sub
 
     Sub PopMessage(ErrCode As String)
-        ' The first letter of the code picks the message. M also names the package download, J
-        ' names only the package, and any other prefix shows nothing.
+        ' The first letter of the code picks the message. M names the MortScript and SmartMort
+        ' downloads, J names only SmartMort's, and any other prefix shows nothing.
         If UCase(ErrCode.Substring(0, 1)) = "M" Then
             MsgBox("Error " & ErrCode & " : Download and install MortScript for free from" & vbNewLine & "http://www.sto-helit.de/index.php?module=download&entry=ms_program&action=list" & vbNewLine & vbNewLine & "You can download DORVORIX SmartMort from" & vbNewLine & "http://downloads.example/smartmort", MsgBoxStyle.OkOnly, "JZBrowserRun")
         ElseIf UCase(ErrCode.Substring(0, 1)) = "J" Then
